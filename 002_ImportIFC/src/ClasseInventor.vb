@@ -484,11 +484,9 @@ Public Class ClasseInventor
                     patchFeature.Name = nomeFeatureUnico
 
                     ' 🔸 Nome do corpo para o browser
-                    Dim bodyCriado As SurfaceBody = partCompDef.SurfaceBodies(count)
+                    Dim bodyCriado As SurfaceBody = partCompDef.SurfaceBodies(partCompDef.SurfaceBodies.Count)
 
-                    ' count is the 1-based index into SurfaceBodies. This relies on each earlier
-                    ' pass having added exactly one body, so that the newest body sits at that
-                    ' index.
+                    ' The feature just added holds one body, the newest one, last in SurfaceBodies.
                     bodyCriado.Name = item.Name
                     bodyCriado.Appearance = opaco
 

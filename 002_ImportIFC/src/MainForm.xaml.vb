@@ -505,6 +505,27 @@ Public Class MainForm
         AtualizarDiretorioSaida(False)
     End Sub
 
+    ''' <summary>
+    ''' Asks for the IFC file and reads its tree into the view model, names made unique. On cancel,
+    ''' or when the file can't be read, ImportarIFC stays False.
+    ''' </summary>
+    Private Sub SelectIFCFileName()
+        Dim dialogo As New Microsoft.Win32.OpenFileDialog With {.Filter = "IFC files (*.ifc)|*.ifc", .Title = "Select IFC"}
+        If dialogo.ShowDialog() <> True Then Exit Sub
+
+        IFCFileName = dialogo.FileName
+        DirIFCFile = dialogo.FileName
+        IFCSourcePath = System.IO.Path.GetDirectoryName(dialogo.FileName)
+
+        Try
+            ViewModel.CarregarIFC(dialogo.FileName)
+            nomes = New HashSet(Of String)
+            RenomearNodeRecursivo(ViewModel.Nodes(0), nomes)
+        Catch ex As Exception
+            MsgBox("The IFC file could not be read: " & ex.Message, vbCritical, "Import IFC")
+        End Try
+    End Sub
+
     Private Sub btnSelectIFC_Click(sender As Object, e As RoutedEventArgs)
 
         SelectIFCFileName()
