@@ -12,7 +12,7 @@ Public Class Class_Client
     Public Cliente As IFirebaseClient
 
     Public Sub New()
-        Dim arquivo = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Class_Client).Assembly.Location), "LicencaDB.json")
+        Dim arquivo = IO.Path.Combine(IO.Path.GetDirectoryName(New Uri(GetType(Class_Client).Assembly.CodeBase).LocalPath), "LicencaDB.json")
         Dim config = Newtonsoft.Json.JsonConvert.DeserializeObject(Of FirebaseConfig)(IO.File.ReadAllText(arquivo))
         Cliente = New FirebaseClient(config)
     End Sub
