@@ -31,10 +31,14 @@ Public Class TestesLeitura
     End Sub
 
     <Fact>
-    Public Sub CarregarIFC_ArquivoQueNaoEIFC_DeixaImportarIFCFalso()
+    Public Sub ArquivoQueNaoEIFC_NaoImportaEAbortaAGeometria()
         Dim vm As New MainViewModel
         Assert.ThrowsAny(Of Exception)(Sub() vm.CarregarIFC(Dados("NotIfc.ifc")))
         Assert.False(vm.ImportarIFC)
+
+        Dim xbim As ClasseXBim = Nothing
+        Assert.StartsWith("Error processing the IFC geometry: ", Assert.Single(Capturar(Sub() xbim = New ClasseXBim(Dados("NotIfc.ifc"), New List(Of TreeNodeWPF)))))
+        Assert.True(xbim.ProcessAborted)
     End Sub
 
     <Fact>
