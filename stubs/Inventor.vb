@@ -13,7 +13,6 @@ Namespace Inventor
         kIsoTopRightViewOrientation = 10759
     End Enum
     Public Enum BaseFeatureOutputTypeEnum
-        kSolidOutputType = 117505
         kSurfaceOutputType = 117506
     End Enum
     Public Enum BooleanTypeEnum
@@ -24,9 +23,6 @@ Namespace Inventor
     End Enum
     Public Enum CommandTypesEnum
         kNonShapeEditCmdType = 2
-    End Enum
-    Public Enum ButtonDisplayEnum
-        kAlwaysDisplayText = 19458
     End Enum
 
     '=== Add-in surface ===
@@ -153,9 +149,7 @@ Namespace Inventor
     Public Class ControlDefinitions
         Public Function AddButtonDefinition(DisplayName As String, InternalName As String, Classification As CommandTypesEnum,
                                             Optional ClientId As Object = Nothing, Optional DescriptionText As String = "",
-                                            Optional ToolTipText As String = "", Optional StandardIcon As Object = Nothing,
-                                            Optional LargeIcon As Object = Nothing,
-                                            Optional ButtonDisplay As ButtonDisplayEnum = ButtonDisplayEnum.kAlwaysDisplayText) As ButtonDefinition
+                                            Optional ToolTipText As String = "") As ButtonDefinition
             Return New ButtonDefinition With {.DisplayName = DisplayName}
         End Function
     End Class
@@ -355,7 +349,6 @@ Namespace Inventor
         Public Property Red As Byte
         Public Property Green As Byte
         Public Property Blue As Byte
-        Public Property Opacity As Double
     End Class
 
     Public Class TransientObjects
@@ -363,7 +356,7 @@ Namespace Inventor
             Return New ObjectCollection
         End Function
         Public Function CreateColor(Red As Integer, Green As Integer, Blue As Integer, Optional Opacity As Double = 1) As Color
-            Return New Color With {.Red = CByte(Red), .Green = CByte(Green), .Blue = CByte(Blue), .Opacity = Opacity}
+            Return New Color With {.Red = CByte(Red), .Green = CByte(Green), .Blue = CByte(Blue)}
         End Function
     End Class
     Public Class ObjectCollection

@@ -59,7 +59,7 @@ Namespace Xbim.Common.Geometry
         End Function
 
         ''' <summary>First a, then b (row vectors): the placement of a inside b.</summary>
-        Public Shared Function Multiply(a As XbimMatrix3D, b As XbimMatrix3D) As XbimMatrix3D
+        Friend Shared Function Multiply(a As XbimMatrix3D, b As XbimMatrix3D) As XbimMatrix3D
             Dim linhas = Enumerable.Range(0, 4).Select(
                 Function(i)
                     Dim r = a.Linha(i)
@@ -77,7 +77,6 @@ Namespace Xbim.Common.Geometry
 
     Public Class XbimShapeGeometry
         Implements IXbimShapeGeometryData
-        Public Property ShapeLabel As Integer
         Public Property ShapeData As Byte() Implements IXbimShapeGeometryData.ShapeData
     End Class
 
@@ -578,7 +577,7 @@ Namespace Xbim.ModelGeometry.Scene
                 If forma Is Nothing Then Continue For
                 For Each representacao In forma.Lista(Of Entidade)(2)
                     For Each item In representacao.Lista(Of Entidade)(3).Where(Function(i) i.Tipo = "IFCTRIANGULATEDFACESET")
-                        Dim geometria As New XbimShapeGeometry With {.ShapeLabel = item.EntityLabel, .ShapeData = Malha(item)}
+                        Dim geometria As New XbimShapeGeometry With {.ShapeData = Malha(item)}
                         geometrias(item.EntityLabel) = geometria
                         instancias.Add(New XbimShapeInstance With {.IfcProductLabel = produto.EntityLabel, .ShapeGeometryLabel = item.EntityLabel,
                                                                    .StyleLabel = Estilo(item), .Transformation = posicao})

@@ -30,6 +30,8 @@ Public Class TestesImportacao
         Assert.Equal("C:\Out/Wall.ipt", parede.FullFileName.Replace("\Wall", "/Wall"))
         Assert.Equal(4, Assert.Single(parede.ComponentDefinition.SurfaceBodies).Faces.Count)
         Assert.Equal("galriVo_204_51_102", parede.ActiveAppearance.DisplayName)
+        Dim cor = parede.ActiveAppearance("generic_diffuse").Value
+        Assert.Equal(New Byte() {204, 51, 102}, {cor.Red, cor.Green, cor.Blue})
         Assert.Equal("Load-bearing wall", parede.PropertySets("Design Tracking Properties")("Description").Value)
         Assert.Equal("REI 60", parede.PropertySets("Inventor User Defined Properties")("FireRating").Value)
 
