@@ -121,13 +121,12 @@ Namespace Inventor
     Public Class RibbonPanels
         Inherits List(Of RibbonPanel)
         Public Overloads Function Add(DisplayName As String, InternalName As String, ClientId As String) As RibbonPanel
-            Dim painel As New RibbonPanel With {.DisplayName = DisplayName}
+            Dim painel As New RibbonPanel
             Add(painel)
             Return painel
         End Function
     End Class
     Public Class RibbonPanel
-        Public Property DisplayName As String
         Public ReadOnly Property CommandControls As New CommandControls
     End Class
 
