@@ -173,13 +173,15 @@ Namespace Inventor
         End Function
     End Class
 
-    ''' <summary>Abort undoes the documents, occurrences and file name that came after the start.</summary>
+    ''' <summary>Abort undoes the documents, occurrences and file name that came after the start; an
+    ''' aborted transaction is over, so End on it throws, as in Inventor.</summary>
     Public Class Transaction
         Private ReadOnly app As Application
         Private ReadOnly doc As Document
         Private ReadOnly qtdDocumentos As Integer
         Private ReadOnly nomeArquivo As String
         Private ReadOnly qtdOcorrencias As Integer
+        Private abortada As Boolean
 
         Friend Sub New(app As Application, doc As Document)
             Me.app = app
@@ -196,9 +198,11 @@ Namespace Inventor
                 Dim ocorrencias = CType(doc, AssemblyDocument).ComponentDefinition.Occurrences
                 ocorrencias.RemoveRange(qtdOcorrencias, ocorrencias.Count - qtdOcorrencias)
             End If
+            abortada = True
         End Sub
 
         Public Sub [End]()
+            If abortada Then Throw New InvalidOperationException("The transaction was aborted.")
         End Sub
     End Class
 
@@ -451,10 +455,16 @@ Namespace Inventor
         Public ReadOnly Property LumpDefinitions As New LumpDefinitions
         Public ReadOnly Property VertexDefinitions As New VertexDefinitions
         Public ReadOnly Property EdgeDefinitions As New EdgeDefinitions
-        ''' <summary>One face for each face definition of every shell.</summary>
+        ''' <summary>One face for each face definition of every shell. Each edge loop must run head to
+        ''' tail, every edge use starting where the one before it stops, or the body can't be built.</summary>
         Public Function CreateTransientSurfaceBody(Optional ErrorsOrWarnings As NameValueMap = Nothing) As SurfaceBody
             Dim corpo As New SurfaceBody
             For Each faceDef In LumpDefinitions.SelectMany(Function(l) l.FaceShellDefinitions).SelectMany(Function(s) s.FaceDefinitions)
+                For Each usos In faceDef.EdgeLoopDefinitions.Select(Function(l) l.EdgeUseDefinitions)
+                    For k = 0 To usos.Count - 1
+                        If usos.Fim(k) IsNot usos.Inicio((k + 1) Mod usos.Count) Then Throw New ArgumentException("An edge loop is not continuous.")
+                    Next
+                Next
                 Dim face As New Face
                 face.Arestas.AddRange(faceDef.EdgeLoopDefinitions.SelectMany(Function(l) l.EdgeUseDefinitions))
                 corpo.Faces.Add(face)
@@ -505,9 +515,18 @@ Namespace Inventor
     End Class
     Public Class EdgeUseDefinitions
         Inherits List(Of EdgeDefinition)
-        Public Overloads Sub Add(Edge As EdgeDefinition, Optional IsReversed As Boolean = False)
-            MyBase.Add(Edge)
+        Private ReadOnly opostas As New List(Of Boolean)
+        Public Overloads Sub Add(EdgeDefinition As EdgeDefinition, IsOpposedToEdge As Boolean)
+            MyBase.Add(EdgeDefinition)
+            opostas.Add(IsOpposedToEdge)
         End Sub
+        ''' <summary>Where use k starts and stops: an opposed use runs from the edge's end to its start.</summary>
+        Friend Function Inicio(k As Integer) As VertexDefinition
+            Return If(opostas(k), Item(k).EndVertex, Item(k).StartVertex)
+        End Function
+        Friend Function Fim(k As Integer) As VertexDefinition
+            Return If(opostas(k), Item(k).StartVertex, Item(k).EndVertex)
+        End Function
     End Class
     Public Class VertexDefinitions
         Public Function Add(Point As Point) As VertexDefinition
@@ -518,10 +537,12 @@ Namespace Inventor
     End Class
     Public Class EdgeDefinitions
         Public Function Add(StartVertex As VertexDefinition, StopVertex As VertexDefinition, Curve As Object) As EdgeDefinition
-            Return New EdgeDefinition
+            Return New EdgeDefinition With {.StartVertex = StartVertex, .EndVertex = StopVertex}
         End Function
     End Class
     Public Class EdgeDefinition
+        Public Property StartVertex As VertexDefinition
+        Friend Property EndVertex As VertexDefinition
     End Class
 
     Public Class SurfaceBody

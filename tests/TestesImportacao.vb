@@ -107,6 +107,15 @@ Public Class TestesImportacao
     End Sub
 
     <Fact>
+    Public Sub DocumentoAtivoNaoEMontagem_MostraOErroEDesfaz()
+        Dim peca = App.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", True)
+        Dim inv As ClasseInventor = Nothing
+        Assert.StartsWith("Error: ", Assert.Single(Importar(Modelo(Degenerado), TipoEstruturaImportacao.Assembly, inv)))
+        Assert.Equal("", peca.FullFileName)
+        Assert.Equal(2, App.Documents.Count)
+    End Sub
+
+    <Fact>
     Public Sub Cancelar_ParaAImportacaoEDesfazTudo()
         ' A large mesh, so the import is still running when Cancel is pressed.
         Dim pontos = Enumerable.Range(0, 20001).Select(Function(i) New Double() {i, i Mod 2, 0}).ToArray()

@@ -152,10 +152,12 @@ Public Class ClasseInventor
             If frm.Cancelado Then
                 MsgBox("Process canceled by user", vbExclamation, "Import IFC")
                 oTrans.Abort()
+                oTrans = Nothing
             End If
 
         Catch ex As Exception
             oTrans.Abort()
+            oTrans = Nothing
             MsgBox("Error: " & ex.Message, MsgBoxStyle.Critical)
         Finally
 
@@ -173,7 +175,8 @@ Public Class ClasseInventor
 
             ProcessIsCanceled = frm.Cancelado
 
-            oTrans.End()
+            ' An aborted transaction is already over, and End would throw.
+            If oTrans IsNot Nothing Then oTrans.End()
         End Try
 
     End Sub
@@ -376,9 +379,10 @@ Public Class ClasseInventor
 
                 Dim edgeLoopDef As EdgeLoopDefinition = faceDef.EdgeLoopDefinitions.Add
 
-                edgeLoopDef.EdgeUseDefinitions.Add(edgeA, False)
-                edgeLoopDef.EdgeUseDefinitions.Add(edgeB, False)
-                edgeLoopDef.EdgeUseDefinitions.Add(edgeC, False)
+                ' An edge made by an earlier triangle may run the other way, so its use is opposed.
+                edgeLoopDef.EdgeUseDefinitions.Add(edgeA, edgeA.StartVertex IsNot v1.Vertex)
+                edgeLoopDef.EdgeUseDefinitions.Add(edgeB, edgeB.StartVertex IsNot v2.Vertex)
+                edgeLoopDef.EdgeUseDefinitions.Add(edgeC, edgeC.StartVertex IsNot v3.Vertex)
 
                 ' Example: 300 indices give 100 facets, and i = 150 gives 50. With no facets the
                 ' loop never runs, so there is no division by zero.
@@ -750,15 +754,15 @@ Public Class ClasseInventor
                 Dim edgeLoopDef As EdgeLoopDefinition = faceDef.EdgeLoopDefinitions.Add
 
                 ' Add the edges to the edge loop definition. The order of the edges must
-                ' be in the order you travel around the loop. Additionally you need to add
-                ' the edge in the direction that it's defined.
-                edgeLoopDef.EdgeUseDefinitions.Add(edgeA, False)
+                ' be in the order you travel around the loop. An edge made by an earlier
+                ' triangle may run the other way, so its use is marked as opposed to it.
+                edgeLoopDef.EdgeUseDefinitions.Add(edgeA, edgeA.StartVertex IsNot v1.Vertex)
 
                 ' Add the second edge.
-                edgeLoopDef.EdgeUseDefinitions.Add(edgeB, False)
+                edgeLoopDef.EdgeUseDefinitions.Add(edgeB, edgeB.StartVertex IsNot v2.Vertex)
 
                 ' Add the last edge in the loop.
-                edgeLoopDef.EdgeUseDefinitions.Add(edgeC, False)
+                edgeLoopDef.EdgeUseDefinitions.Add(edgeC, edgeC.StartVertex IsNot v3.Vertex)
 
                 Dim percent = (i \ 3) / (TotalFacets) * 100
 
@@ -979,8 +983,8 @@ Public Class ClasseInventor
         Dim nomeArquivo As String = LimparNomeArquivo(nomeBase)
         Dim caminhoCompleto As String = System.IO.Path.Combine(diretorio, $"{nomeArquivo}.{extensao}")
 
-        ' List.Contains compares case-sensitively, so "Wall" and "wall" count as different names.
-        If Not lista.Contains(caminhoCompleto) Then
+        ' Compared ignoring case, as Windows file names are, so "Wall" and "wall" are one name.
+        If Not lista.Contains(caminhoCompleto, StringComparer.OrdinalIgnoreCase) Then
             Return caminhoCompleto
         End If
 
@@ -990,7 +994,7 @@ Public Class ClasseInventor
         Do
             caminhoCompleto = System.IO.Path.Combine(diretorio, $"{nomeArquivo}_{contador}.{extensao}")
             contador += 1
-        Loop While lista.Contains(caminhoCompleto)
+        Loop While lista.Contains(caminhoCompleto, StringComparer.OrdinalIgnoreCase)
 
         Return caminhoCompleto
     End Function

@@ -14,7 +14,9 @@ Partial Public Class TreeNodeControl
     End Sub
 
     Private Sub TreeNodeControl_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
-        ' Adicionar evento de clique ao txtName
+        ' Adicionar evento de clique ao txtName. Loaded runs again after each unload, so the
+        ' handler is removed first and a click raises NodeClicked once.
+        RemoveHandler txtName.MouseLeftButtonDown, AddressOf TextBlock_MouseLeftButtonDown
         AddHandler txtName.MouseLeftButtonDown, AddressOf TextBlock_MouseLeftButtonDown
     End Sub
 
