@@ -15,12 +15,12 @@ Public Class ClasseInventor
 
     ' Propriedade para acessar a lista de arquivos excluídos
     Public ListaArquivosExcluidos As List(Of ClassIgnoredFile)
-    Private ListaAqruivosInseridos As List(Of String)
+    Private ListaArquivosInseridos As List(Of String)
 
 
     Private TotalArquivos As Integer
     ' Variável para rastrear o progresso
-    Private f As Integer = 0
+    Private ArquivosProcessados As Integer = 0
 
     Private ModoImportacaoAtual As ClasseConfiguracao.TipoEstruturaImportacao
     Private IncluirIProperties As Boolean
@@ -111,7 +111,7 @@ Public Class ClasseInventor
         TotalArquivos = EstruturaItens.Count
 
         ListaArquivosExcluidos = New List(Of ClassIgnoredFile)
-        ListaAqruivosInseridos = New List(Of String)
+        ListaArquivosInseridos = New List(Of String)
 
         ' Turned back on in Finally, so an error cannot leave the screen frozen.
         inventorApp.ScreenUpdating = False
@@ -195,14 +195,14 @@ Public Class ClasseInventor
             If frm.Cancelado Then Exit Sub
 
             ' Atualiza o progresso na thread da UI
-            Dim percent As Integer = CInt((f / TotalArquivos) * 100)
+            Dim percent As Integer = CInt((ArquivosProcessados / TotalArquivos) * 100)
             AtualizarProgresso(percent, $"Process element: {ItemArvore.Name}")
 
 
             Try
 
-                ' Spatial elements skip the f += 1 at the end of the loop and so never advance the
-                ' counter.
+                ' Spatial elements skip the ArquivosProcessados += 1 at the end of the loop and so never
+                ' advance the counter.
                 If ItemArvore.IsSpatialStructureElement Then
 
                     ' Processa filhos recursivamente
@@ -223,9 +223,9 @@ Public Class ClasseInventor
                         Dim SubMontagem As AssemblyDocument = inventorApp.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject, "", False)
                         ' Keeps the text before the first colon, so "A:B" gives "A".
                         Dim SubMontageName As String = ItemArvore.Name.Split(":").First
-                        Dim SubMontagemPath As String = GerarNomeUnico(DiretorioSaida, SubMontageName, "iam", ListaAqruivosInseridos)
+                        Dim SubMontagemPath As String = GerarNomeUnico(DiretorioSaida, SubMontageName, "iam", ListaArquivosInseridos)
                         SubMontagem.FullFileName = SubMontagemPath
-                        ListaAqruivosInseridos.Add(SubMontagemPath)
+                        ListaArquivosInseridos.Add(SubMontagemPath)
                         Dim t1 As Matrix = inventorApp.TransientGeometry.CreateMatrix
                         Dim Occurence0 = assemblyDef.Occurrences.AddByComponentDefinition(SubMontagem.ComponentDefinition, t1)
                         Try
@@ -233,7 +233,7 @@ Public Class ClasseInventor
                             ' throws. The fallback appends the progress counter.
                             Occurence0.Name = ItemArvore.Name
                         Catch ex As Exception
-                            Occurence0.Name = $"{ItemArvore.Name}_{f}"
+                            Occurence0.Name = $"{ItemArvore.Name}_{ArquivosProcessados}"
                         End Try
 
                         'Create new component file.
@@ -246,16 +246,16 @@ Public Class ClasseInventor
 
                         Dim SubMontagem As AssemblyDocument = inventorApp.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject, "", False)
                         Dim SubMontageName As String = ItemArvore.Name.Split(":").First
-                        Dim SubMontagemPath As String = GerarNomeUnico(DiretorioSaida, SubMontageName, "iam", ListaAqruivosInseridos)
+                        Dim SubMontagemPath As String = GerarNomeUnico(DiretorioSaida, SubMontageName, "iam", ListaArquivosInseridos)
                         SubMontagem.FullFileName = SubMontagemPath
-                        ListaAqruivosInseridos.Add(SubMontagemPath)
+                        ListaArquivosInseridos.Add(SubMontagemPath)
                         Dim t1 As Matrix = inventorApp.TransientGeometry.CreateMatrix
                         Dim Occurence0 = assemblyDef.Occurrences.AddByComponentDefinition(SubMontagem.ComponentDefinition, t1)
 
                         Try
                             Occurence0.Name = PartAtual.Name
                         Catch ex As Exception
-                            Occurence0.Name = $"{PartAtual.Name}_{f}"
+                            Occurence0.Name = $"{PartAtual.Name}_{ArquivosProcessados}"
 
                         End Try
 
@@ -299,7 +299,7 @@ Public Class ClasseInventor
             End Try
 
             'Update the progress bar
-            f += 1
+            ArquivosProcessados += 1
 
 
         Next
@@ -404,9 +404,9 @@ Public Class ClasseInventor
 
         ' Cria a peça que receberá o corpo
         Dim partDoc As PartDocument = inventorApp.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", False)
-        Dim partPath As String = GerarNomeUnico(DiretorioSaida, Modelo3D.Name, "ipt", ListaAqruivosInseridos)
+        Dim partPath As String = GerarNomeUnico(DiretorioSaida, Modelo3D.Name, "ipt", ListaArquivosInseridos)
         partDoc.FullFileName = partPath
-        ListaAqruivosInseridos.Add(partPath)
+        ListaArquivosInseridos.Add(partPath)
         partDoc.DisplayNameOverridden = True
         partDoc.DisplayName = Modelo3D.Name
 
@@ -600,7 +600,7 @@ Public Class ClasseInventor
 
     ''' <summary>
     ''' Example: if "Wall" and "Wall_1" exist, this returns "Wall_2". Each attempt rescans every
-    ''' feature. The f here is the loop variable, not the progress counter.
+    ''' feature.
     ''' </summary>
     Private Function GerarNomeUnicoFeature(compDef As PartComponentDefinition, nomeBase As String) As String
         Dim nomeFinal As String = nomeBase
