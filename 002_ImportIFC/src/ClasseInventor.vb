@@ -365,10 +365,6 @@ Public Class ClasseInventor
                 Dim edgeB As EdgeDefinition = GetOrCreateEdge(idx2, idx3, v2, v3, edgeDict, oSBDef, tg)
                 Dim edgeC As EdgeDefinition = GetOrCreateEdge(idx3, idx1, v3, v1, edgeDict, oSBDef, tg)
 
-                Dim A = v1.Point
-                Dim b = v2.Point
-                Dim c = v3.Point
-
                 ' Any failure building one face is swallowed, and the body is built without that
                 ' triangle.
                 Dim normal = CalcularVetorNormal(v1.Point, v2.Point, v3.Point, tg)
@@ -399,8 +395,7 @@ Public Class ClasseInventor
 
         AtualizarSubProgresso("Create transient Body, please wait...", True)
         Dim transientBody As SurfaceBody
-        Dim matrix1 As NameValueMap
-        transientBody = oSBDef.CreateTransientSurfaceBody(matrix1)
+        transientBody = oSBDef.CreateTransientSurfaceBody()
 
         ' Cria a peça que receberá o corpo
         Dim partDoc As PartDocument = inventorApp.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", False)
@@ -783,8 +778,7 @@ Public Class ClasseInventor
         AtualizarProgresso(100, "Finishing, please wait...")
         AtualizarSubProgresso("Create transient Body, please wait...", True)
         Dim transientBody As SurfaceBody
-        Dim matrix1 As NameValueMap
-        transientBody = oSBDef.CreateTransientSurfaceBody(matrix1)
+        transientBody = oSBDef.CreateTransientSurfaceBody()
 
         Return transientBody
 
@@ -968,8 +962,7 @@ Public Class ClasseInventor
         ' The result is 64 lowercase hex characters.
         Using sha As Security.Cryptography.SHA256 = Security.Cryptography.SHA256.Create()
             Dim hashBytes = sha.ComputeHash(bytes)
-            Dim Hashed = BitConverter.ToString(hashBytes).Replace("-", "").ToLowerInvariant()
-            Return Hashed
+            Return BitConverter.ToString(hashBytes).Replace("-", "").ToLowerInvariant()
         End Using
 
     End Function

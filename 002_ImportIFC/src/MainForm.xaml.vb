@@ -152,12 +152,10 @@ Public Class MainForm
         ' returns Nothing and Modelo3D stays Nothing.
         For Each item In ListaModelos
 
-            Dim _Modelo As ClasseModelo3D = ListaElementos3D.Find(
+            item.Modelo3D = ListaElementos3D.Find(
                 Function(c)
                     Return c.ID.Equals(item.Id)
                 End Function)
-
-            item.Modelo3D = _Modelo
 
         Next
 
